@@ -62,13 +62,13 @@ Module Converter
             InitializeConnectionObject(args(1))
 
             If String.IsNullOrEmpty(args(2)) Then
-                Throw New Exception(log_msg(2))
-            End If
-            If String.IsNullOrEmpty(args(3)) Then
                 Throw New Exception(log_msg(3))
             End If
-            If String.IsNullOrEmpty(args(4)) Then
+            If String.IsNullOrEmpty(args(3)) Then
                 Throw New Exception(log_msg(4))
+            End If
+            If String.IsNullOrEmpty(args(4)) Then
+                Throw New Exception(log_msg(5))
             End If
 
             importWatch = New Stopwatch
