@@ -19,6 +19,10 @@ Public Class ConverterTests
         Return File.ReadAllText(Path.Combine(programFolder, "ESC_status.ini"))
     End Function
 
+    Private Function LastLogLine() As String
+        Return File.ReadAllLines(Path.Combine(programFolder, "logs", "Excel_SQL_Converter_log.txt")).Last
+    End Function
+
     ' Unix keeps only the low 8 bits of an exit code.
     Private Shared Function ExitCode(ByVal code As Integer) As Integer
         Return If(OperatingSystem.IsWindows, code, code And 255)
@@ -43,7 +47,7 @@ Public Class ConverterTests
             running.ReleaseMutex()
         End Using
         Assert.Contains("status=failure" & Environment.NewLine & "message=Appliation already running", Status)
-        Assert.EndsWith("Appliation already running", File.ReadAllLines(Path.Combine(programFolder, "logs", "Excel_SQL_Converter_log.txt")).Last)
+        Assert.EndsWith("Appliation already running", LastLogLine)
     End Sub
 
     <Fact>
@@ -64,6 +68,7 @@ Public Class ConverterTests
                 stub.StandardOutput.ReadLine()
                 Assert.Equal(0, RunProgram("MyProduct", "my tbl", sample, "DATA", "TestDb"))
                 Assert.Contains("status=success", Status)
+                Assert.Contains("Time Taken to Import (in ms): ", LastLogLine)
                 Dim table As New DataTable
                 Using adapter As New SqlDataAdapter("SELECT * FROM [my tbl] ORDER BY tmp_rowid", server & ";Initial Catalog=TestDb")
                     adapter.Fill(table)
