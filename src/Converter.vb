@@ -114,8 +114,7 @@ Module Converter
 
                 If ds IsNot Nothing Then
                     ' The comparison ignores case, and if several sheets match, the last one wins.
-                    ' If none match, dt stays empty and CreateTABLE fails on Rows(0) after the old
-                    ' table has already been dropped.
+                    ' If none match, or the sheet has no rows, the run fails before the old table is dropped.
                     For i As Short = 0 To ds.Tables.Count - 1
                         '' select Datatable for the particular Sheet
                         '' Case-insensitive
@@ -124,6 +123,9 @@ Module Converter
                         End If
                     Next
                 Else
+                    Throw New Exception(log_msg(7))
+                End If
+                If dt.Rows.Count = 0 Then
                     Throw New Exception(log_msg(7))
                 End If
 
@@ -151,7 +153,7 @@ Module Converter
                     sqlBC.BulkCopyTimeout = 10000
                     ' With no column mappings, columns are copied by position, so the sheet
                     ' columns must stay first and the two trailing columns are left to the server.
-                    sqlBC.DestinationTableName = TempTableName
+                    sqlBC.DestinationTableName = QuoteName(TempTableName)
                     sqlBC.WriteToServer(dt)
                 End Using
                 ' tmp_rowid_2 is an identity filled in insert order, so copying it gives tmp_rowid

@@ -66,17 +66,17 @@ Public Class ConverterTests
             Try
                 File.WriteAllText(Path.Combine(programFolder, "ESC_config.ini"), "[MyProduct]" & vbLf & "ConnectionString=" & server)
                 stub.StandardOutput.ReadLine()
-                Assert.Equal(0, RunProgram("MyProduct", "my tbl", sample, "DATA", "TestDb"))
+                Assert.Equal(0, RunProgram("MyProduct", "my tbl.v2", sample, "DATA", "TestDb"))
                 Assert.Contains("status=success", Status)
                 Assert.Contains("Time Taken to Import (in ms): ", LastLogLine)
                 Dim table As New DataTable
-                Using adapter As New SqlDataAdapter("SELECT * FROM [my tbl] ORDER BY tmp_rowid", server & ";Initial Catalog=TestDb")
+                Using adapter As New SqlDataAdapter("SELECT * FROM [my tbl.v2] ORDER BY tmp_rowid", server & ";Initial Catalog=TestDb")
                     adapter.Fill(table)
                 End Using
                 Assert.Equal({"Name", "Empty_col_1", "a]b", "Qty", "tmp_rowid", "tmp_rowid_2"}, table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
                 Assert.Equal({"apple|red|x|10|1|1", "pear||y|20|2|2", "plum|blue|z||3|3"}, table.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
 
-                Assert.Equal(1, RunProgram("MyProduct", "my tbl", sample, "NoSuchSheet", "TestDb"))
+                Assert.Equal(1, RunProgram("MyProduct", "my tbl.v2", sample, "NoSuchSheet", "TestDb"))
                 Assert.Contains("status=failure", Status)
             Finally
                 stub.Kill()
